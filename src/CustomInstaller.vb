@@ -88,7 +88,7 @@ Public Class CustomInstaller
 
             ' Setup security for installation folder
             DirSecurity = IO.Directory.GetAccessControl(savedState("TargetDir").ToString)      ' Get current status
-            Dim rule As New FileSystemAccessRule("Everyone", FileSystemRights.FullControl, InheritanceFlags.ContainerInherit Or InheritanceFlags.ObjectInherit, PropagationFlags.None, AccessControlType.Allow)
+            Dim rule As New FileSystemAccessRule("Everyone", FileSystemRights.ReadAndExecute, InheritanceFlags.ContainerInherit Or InheritanceFlags.ObjectInherit, PropagationFlags.None, AccessControlType.Allow)
             DirSecurity.AddAccessRule(rule)
             IO.Directory.SetAccessControl(savedState("TargetDir").ToString, DirSecurity)    ' Set new status
 
