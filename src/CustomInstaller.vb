@@ -72,17 +72,17 @@ Public Class CustomInstaller
 
             CreateShortCut("Disinstalla", _
                                savedState("TargetDir").ToString, _
-                               Environment.GetFolderPath(Environment.SpecialFolder.System).ToString & "\msiexec", _
+                               Environment.GetFolderPath(Environment.SpecialFolder.System) & "\msiexec", _
                                "/i " & savedState("ProductCode").ToString, _
-                               Environment.GetFolderPath(Environment.SpecialFolder.System).ToString, _
+                               Environment.GetFolderPath(Environment.SpecialFolder.System), _
                                savedState("TargetDir").ToString & "CGService.dll", _
                                7)
 
             CreateShortCut("Rimuovi ContoGiusto", _
                                 savedState("MenuFolder").ToString & MENUBASE & "\", _
-                                Environment.GetFolderPath(Environment.SpecialFolder.System).ToString & "\msiexec", _
+                                Environment.GetFolderPath(Environment.SpecialFolder.System) & "\msiexec", _
                                 "/i " & savedState("ProductCode").ToString, _
-                                Environment.GetFolderPath(Environment.SpecialFolder.System).ToString, _
+                                Environment.GetFolderPath(Environment.SpecialFolder.System), _
                                 savedState("TargetDir").ToString & "CGService.dll", _
                                 7)
 
